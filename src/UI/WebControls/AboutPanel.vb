@@ -57,6 +57,39 @@ Partial Public Class AboutPanel
     End Function
 
     ''' <summary>
+    ''' The assembly version, the default provider's settings and the notes about them.
+    ''' </summary>
+    Private Function getContentTable() As Table
+        Dim tbl As New Table
+        Dim provider As MembershipProvider = Membership.Provider
+
+        AddHeading("Version", tbl)
+        AddVersionInfo(String.Format("Membership Manager {0}", GetType(MembershipManager).Assembly.GetName().Version), tbl)
+
+        AddHeading("Membership Provider", tbl)
+        AddProviderInfo("Name", provider.Name, tbl)
+        AddProviderInfo("Application Name", provider.ApplicationName, tbl)
+        AddProviderInfo("Password Format", provider.PasswordFormat.ToString, tbl)
+        AddProviderInfo("Enable Password Retrieval", provider.EnablePasswordRetrieval.ToString, tbl)
+        AddProviderInfo("Enable Password Reset", provider.EnablePasswordReset.ToString, tbl)
+        AddProviderInfo("Requires Question And Answer", provider.RequiresQuestionAndAnswer.ToString, tbl)
+        AddProviderInfo("Requires Unique Email", provider.RequiresUniqueEmail.ToString, tbl)
+        AddProviderInfo("Max Invalid Password Attempts", provider.MaxInvalidPasswordAttempts.ToString, tbl)
+        AddProviderInfo("Password Attempt Window", provider.PasswordAttemptWindow.ToString, tbl)
+
+        AddHeading("Notes", tbl)
+        AddVersionInfo(GetSummaryInfo(), tbl)
+
+        Dim row As New TableRow
+        Dim cell As New TableCell
+        cell.ColumnSpan = 2
+        cell.Controls.Add(GetBackLinkButton("AboutBackLinkButton"))
+        row.Controls.Add(cell)
+        tbl.Controls.Add(row)
+        Return tbl
+    End Function
+
+    ''' <summary>
     ''' One full-width row spanning the prompt and value columns, indented 10px.
     ''' </summary>
     Private Sub AddVersionInfo(ByVal text As String, ByVal tbl As System.Web.UI.WebControls.Table)

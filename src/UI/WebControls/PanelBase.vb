@@ -121,6 +121,15 @@ Public Class PanelBase
         _errorMessagePanel.Visible = Not String.IsNullOrEmpty(message)
     End Sub
 
+    ''' <summary>
+    ''' A link back to the member views, which stay hidden while a panel shows.
+    ''' </summary>
+    Protected Function GetBackLinkButton(ByVal ID As String) As LinkButton
+        Dim backLink As LinkButton = TemplateBase.GetLinkButton(ID, "Back to Members", False)
+        AddHandler backLink.Click, AddressOf m_membershipManager.setViewSummary
+        Return backLink
+    End Function
+
     Friend Overridable Sub ShowPanel()
         Me.Visible = True
     End Sub

@@ -22,6 +22,66 @@ Public Class RolesPanel
     Private _usersListBox As ListBox
 
     ''' <summary>
+    ''' The role list and the create, delete and show-users sub-panels; only the list shows at first.
+    ''' </summary>
+    Friend Sub New(ByVal parentControl As MembershipManager)
+        MyBase.New(parentControl)
+        TitleText = "Membership Roles"
+        BuildToolbar()
+
+        _mainPanel = TemplateBase.GetPanel("RolesMainPanel")
+        _listBox = TemplateBase.GetListBox("RolesListBox", 200, 250, False)
+        _mainPanel.Controls.Add(_listBox)
+        _mainPanel.Controls.Add(TemplateBase.getDiv)
+        _mainPanel.Controls.Add(GetBackLinkButton("RolesBackLinkButton"))
+        _mainPanel.Controls.Add(TemplateBase.endDiv)
+        ContentContainer.Controls.Add(_mainPanel)
+
+        _createPanel = TemplateBase.GetPanel("CreateRolePanel")
+        _createPanel.Controls.Add(TemplateBase.GetLabel("CreateRolePromptLabel", m_membershipManager.ChangeRoleNamePrompt, "CreateRoleTextBox"))
+        _createPanel.Controls.Add(TemplateBase.getSpacer(1))
+        _createRoleTextBox = TemplateBase.GetTextBox("CreateRoleTextBox", String.Empty)
+        _createPanel.Controls.Add(_createRoleTextBox)
+        AddButtons(_createPanel, "CreateRole", AddressOf CreateRole)
+        ContentContainer.Controls.Add(_createPanel)
+
+        _deletePanel = TemplateBase.GetPanel("DeleteRolePanel")
+        _warningLabel = New LiteralControl
+        _deletePanel.Controls.Add(_warningLabel)
+        AddButtons(_deletePanel, "DeleteRole", AddressOf DeleteSelectedRole)
+        ContentContainer.Controls.Add(_deletePanel)
+
+        _showUsersPanel = TemplateBase.GetPanel("RoleUsersPanel")
+        _usersLabel = New LiteralControl
+        _showUsersPanel.Controls.Add(_usersLabel)
+        _usersListBox = TemplateBase.GetListBox("RoleUsersListBox", 200, 250, False)
+        _showUsersPanel.Controls.Add(_usersListBox)
+        _showUsersPanel.Controls.Add(TemplateBase.getDiv)
+        Dim backLink As LinkButton = TemplateBase.GetLinkButton("RoleUsersBackLinkButton", "Back to Roles", False)
+        AddHandler backLink.Click, AddressOf setDefaultView
+        _showUsersPanel.Controls.Add(backLink)
+        _showUsersPanel.Controls.Add(TemplateBase.endDiv)
+        ContentContainer.Controls.Add(_showUsersPanel)
+
+        AddHandler Me.DataBinding, AddressOf RolesPanel_DataBinding
+        setDefaultView(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' OK runs the sub-panel's action; Cancel returns to the role list.
+    ''' </summary>
+    Private Sub AddButtons(ByVal pnl As Panel, ByVal idPrefix As String, ByVal okHandler As EventHandler)
+        Dim okButton As Button = CType(TemplateBase.GetButton(idPrefix & "OKButton", m_membershipManager.OKButtonText, False), Button)
+        Dim cancelButton As Button = CType(TemplateBase.GetButton(idPrefix & "CancelButton", m_membershipManager.CancelButtonText, False), Button)
+        AddHandler okButton.Click, okHandler
+        AddHandler cancelButton.Click, AddressOf setDefaultView
+        pnl.Controls.Add(TemplateBase.getDiv("style=""text-align:right;"""))
+        pnl.Controls.Add(okButton)
+        pnl.Controls.Add(cancelButton)
+        pnl.Controls.Add(TemplateBase.endDiv)
+    End Sub
+
+    ''' <summary>
     ''' Builds the "New Role | Delete Role | Show Users" links inside a right-aligned div.
     ''' </summary>
     Private Sub BuildToolbar()

@@ -25,6 +25,31 @@ Namespace UI.WebControls
         End Sub
 
         ''' <summary>
+        ''' Links to the roles and about panels, then the configured membership providers.
+        ''' </summary>
+        Private Function getContentTable() As Table
+            Dim tbl As New Table
+
+            Dim rolesLink As LinkButton = TemplateBase.GetLinkButton("RolesLinkButton", "Roles", False)
+            AddHandler rolesLink.Click, AddressOf m_membershipManager.setViewRoles
+            AddHeading(rolesLink, tbl)
+            AddDescription("Create and delete the membership roles of this web site and list their members.", tbl)
+
+            Dim aboutLink As LinkButton = TemplateBase.GetLinkButton("AboutLinkButton", "About", False)
+            AddHandler aboutLink.Click, AddressOf m_membershipManager.setViewAbout
+            AddHeading(aboutLink, tbl)
+            AddDescription("The version of this control and the settings of the membership provider.", tbl)
+
+            AddHeading("Membership Providers", tbl)
+            For Each provider As System.Web.Security.MembershipProvider In System.Web.Security.Membership.Providers
+                AddColumnData(HttpUtility.HtmlEncode(provider.Name), HttpUtility.HtmlEncode(provider.Description), tbl)
+            Next
+
+            AddHeading(GetBackLinkButton("ToolsBackLinkButton"), tbl)
+            Return tbl
+        End Function
+
+        ''' <summary>
         ''' Spans both columns so a description lines up under the prompt and value pairs that
         ''' AddColumnData writes.
         ''' </summary>

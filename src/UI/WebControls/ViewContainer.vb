@@ -442,6 +442,45 @@ Namespace UI.WebControls
             Return HttpUtility.HtmlEncode(value).Replace(vbCrLf, "<br/>")
         End Function
 
+        ''' <summary>
+        ''' Joins the controls of the instantiated templates to their handlers by ID. An ID that a
+        ''' page-supplied template lacks is skipped.
+        ''' </summary>
+        Friend Sub InitializeBindings()
+            ' Summary links
+            AddLinkButtonHandler("ChangeUserNameLinkButton", AddressOf m_membershipManager.setViewChangeUserName)
+            AddLinkButtonHandler("ChangeEmailLinkButton", AddressOf m_membershipManager.setViewChangeEmail)
+            AddLinkButtonHandler("EditRolesLinkButton", AddressOf m_membershipManager.setViewEditRoles)
+            AddLinkButtonHandler("ChangePasswordLinkButton", AddressOf m_membershipManager.setViewChangePassword)
+            AddLinkButtonHandler("ChangeQALinkButton", AddressOf m_membershipManager.setViewChangeQA)
+            AddLinkButtonHandler("EditCommentsLinkButton", AddressOf m_membershipManager.setViewEditComments)
+            AddLinkButtonHandler("DeleteMemberLinkButton", AddressOf m_membershipManager.setViewDeleteMember)
+            AddLinkButtonHandler("ChangeApprovedLinkButton", AddressOf OnChangeApproved)
+            AddLinkButtonHandler("ChangeLockedoutLinkButton", AddressOf OnChangeLockout)
+            AddLinkButtonHandler("ResetPasswordLinkButton", AddressOf m_membershipManager.setViewResetPassword)
+
+            ' OK buttons
+            AddButtonHandler("ChangeEmailOKButton", AddressOf OnChangeEmail)
+            AddButtonHandler("ChangePasswordOKButton", AddressOf OnChangePassword)
+            AddButtonHandler("ChangeQAOKButton", AddressOf OnChangeQA)
+            AddButtonHandler("ChangeUserNameOKButton", AddressOf OnChangeUserName)
+            AddButtonHandler("EditCommentsOKButton", AddressOf OnEditComments)
+            AddButtonHandler("ResetPasswordOKButton", AddressOf OnResetPassword)
+            AddButtonHandler("DeleteMemberOKButton", AddressOf OnDeleteMember)
+            AddButtonHandler("EditRolesOKButton", AddressOf OnRolesSave)
+
+            ' Cancel buttons return to the summary
+            For Each cancelButton As String In New String() {"ChangeEmailCancelButton", "ChangePasswordCancelButton", "ChangeQACancelButton", "ChangeUserNameCancelButton", "EditCommentsCancelButton", "ResetPasswordCancelButton", "DeleteMemberCancelButton", "EditRolesCancelButton"}
+                AddButtonHandler(cancelButton, AddressOf m_membershipManager.setViewSummary)
+            Next
+
+            Dim wizard As CreateUserWizard = CType(MyBase.FindControl("CreateUserWizard"), CreateUserWizard)
+            If Not IsNothing(wizard) Then
+                AddHandler wizard.ContinueButtonClick, AddressOf CreateUserWizard_ContinueButtonClick
+                AddHandler wizard.CancelButtonClick, AddressOf m_membershipManager.setViewSummary
+            End If
+        End Sub
+
         'All postback code goes here
 #Region "All postback code"
 
