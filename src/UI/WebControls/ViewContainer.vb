@@ -66,7 +66,7 @@ Namespace UI.WebControls
                     Case MembershipManager.TemplateViews.resetPassword
                         setTextBoxText("ResetPasswordTextBox", String.Empty)
                         setTextBoxText("ResetPasswordConfirmTextBox", String.Empty)
-                        setDropDownValue("ResetPasswordFormatList", CInt(PasswordFormat).ToString)
+                        setDropDownValue("ResetPasswordFormatList", PasswordFormat.ToString)
                         setTextBoxText("ResetPasswordAnswerTextBox", String.Empty)
                         setTextBoxText("ResetPasswordQuestionTextBox", String.Empty)
                     Case MembershipManager.TemplateViews.editRoles
@@ -597,7 +597,7 @@ Namespace UI.WebControls
                 If formatBox Is Nothing Then Throw New Exception("Template requires ResetPasswordFormatList")
                 If questionBox Is Nothing Then Throw New Exception("Template requires ResetPasswordQuestionTextBox")
                 If answerBox Is Nothing Then Throw New Exception("Template requires ResetPasswordAnswerTextBox")
-                newFormat = CType(formatBox.SelectedValue, MembershipPasswordFormat)
+                newFormat = CType([Enum].Parse(GetType(MembershipPasswordFormat), formatBox.SelectedValue), MembershipPasswordFormat)
                 newPassword = passBox.Text
                 newQuestion = questionBox.Text
                 newAnswer = answerBox.Text
