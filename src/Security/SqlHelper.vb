@@ -49,13 +49,21 @@ Public Class SqlHelper
         End Try
     End Function
 
+    ''' <summary>
+    ''' A stored procedure with values runs as "EXEC [name] @p0, @p1, ...", which hands them over in
+    ''' the order the procedure declares its parameters.
+    ''' </summary>
     Private Shared Function GetCommand(ByVal conn As SqlConnection, ByVal commandType As CommandType, ByVal commandText As String, ByVal parameterValues() As Object) As SqlCommand
         Dim cmd As New SqlCommand(commandText, conn)
         cmd.CommandType = commandType
-        If parameterValues IsNot Nothing Then
-            For Each value As Object In parameterValues
-                cmd.Parameters.Add(New SqlParameter(String.Empty, If(value, DBNull.Value)))
+        If parameterValues IsNot Nothing AndAlso parameterValues.Length > 0 Then
+            Dim names(parameterValues.Length - 1) As String
+            For i As Integer = 0 To parameterValues.Length - 1
+                names(i) = "@p" & i.ToString
+                cmd.Parameters.AddWithValue(names(i), If(parameterValues(i), DBNull.Value))
             Next
+            cmd.CommandType = CommandType.Text
+            cmd.CommandText = String.Format("EXEC [{0}] {1}", commandText, String.Join(", ", names))
         End If
         Return cmd
     End Function

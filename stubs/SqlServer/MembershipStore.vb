@@ -54,7 +54,7 @@ Friend Class MembershipStore
     End Function
 
     ''' <summary>
-    ''' Declared parameter order, for calls that pass values by position.
+    ''' Declared parameter order of the procedures that SqlHelper runs with values by position.
     ''' </summary>
     Public Shared Function Parameters(ByVal procName As String) As String()
         Select Case ProcedureName(procName)
@@ -66,8 +66,6 @@ Friend Class MembershipStore
                 Return {"@ApplicationName", "@UserId", "@NewUserName"}
             Case "qd_aspnet_membership_getpasswordanswer"
                 Return {"@UserId"}
-            Case "qd_aspnet_membership_findunapprovedusers"
-                Return {"@ApplicationName", "@PageIndex", "@PageSize"}
         End Select
         Return New String() {}
     End Function

@@ -237,8 +237,11 @@ Friend Class TdsSession
         End Try
     End Sub
 
+    Private Shared ReadOnly ExecPattern As New Regex("^\s*exec(ute)?\s+(?<name>[\w\.\[\]]+)(\s+(?<arg>@\w+)(\s*,\s*(?<arg>@\w+))*)?\s*;?\s*$", RegexOptions.IgnoreCase)
+
     ''' <summary>
-    ''' One stored procedure call: parameters by name, or by position when the name is empty.
+    ''' One stored procedure call with named parameters, or sp_executesql (procedure id 10)
+    ''' running "EXEC name @a, @b", which passes the values by position.
     ''' </summary>
     Private Sub Rpc(ByVal payload() As Byte)
         Dim reader As New PayloadReader(payload)
@@ -257,19 +260,39 @@ Friend Class TdsSession
         Dim outputs As New List(Of Boolean)
         Dim args As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Try
-            Dim declared() As String = MembershipStore.Parameters(procName)
+            Dim statement As String = Nothing
             Do While reader.Position < payload.Length
                 Dim name As String = reader.ReadUnicode(reader.ReadByte())
                 Dim status As Byte = reader.ReadByte()
                 Dim type As SqlType
                 Dim value As Object = reader.ReadValue(type)
-                If name.Length = 0 Then name = declared(names.Count)
+                If name.Length = 0 Then
+                    ' sp_executesql's statement, then its parameter declarations.
+                    If statement Is Nothing Then statement = CStr(value)
+                    Continue Do
+                End If
                 names.Add(name)
                 types.Add(type)
                 outputs.Add((status And &H1) <> 0)
                 ' A parameter sent as default takes the procedure's default, which is NULL here.
                 If (status And &H2) = 0 Then args(name) = value
             Loop
+            If procName = "#10" Then
+                Dim m As Match = ExecPattern.Match(If(statement, String.Empty))
+                If Not m.Success Then Throw New SqlError(102, "The stand-in does not run this statement: " & statement)
+                procName = m.Groups("name").Value
+                Dim declared() As String = MembershipStore.Parameters(procName)
+                Dim positional As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                For i As Integer = 0 To m.Groups("arg").Captures.Count - 1
+                    If i >= declared.Length Then Throw New SqlError(8144, String.Format("Procedure or function {0} has too many arguments specified.", procName))
+                    Dim value As Object = Nothing
+                    args.TryGetValue(m.Groups("arg").Captures(i).Value, value)
+                    positional(declared(i)) = value
+                Next
+                args = positional
+                outputs.Clear()
+                names.Clear()
+            End If
 
             Dim result As ProcedureResult = _store.Execute(procName, args)
             ' Mono's SqlMembershipProvider reads the return value (the member count of a page)
