@@ -21,6 +21,8 @@ fi
 
 run=$(mktemp -d)
 mkdir -p "$run/tmp"
+# nginx workers run as an unprivileged user when started by root: they buffer request bodies here.
+chmod 755 "$run" && chmod 777 "$run/tmp"
 trap 'kill $(jobs -p) 2>/dev/null || true; wait || true; rm -rf "$run"' EXIT
 trap 'exit 0' INT TERM
 

@@ -107,9 +107,16 @@ Public Class Browser
     End Function
 
     Private Sub Load(ByVal request As HttpWebRequest)
-        Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
-            Html = reader.ReadToEnd()
-        End Using
+        Try
+            Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                Html = reader.ReadToEnd()
+            End Using
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Using reader As New StreamReader(ex.Response.GetResponseStream())
+                Dim errorPage As String = Regex.Replace(reader.ReadToEnd(), "<style.*?</style>|<script.*?</script>|<[^>]*>", " ", RegexOptions.Singleline)
+                Throw New Xunit.Sdk.XunitException(ex.Message & Regex.Replace(errorPage, "\s+", " "))
+            End Using
+        End Try
         ReadFields()
     End Sub
 

@@ -36,6 +36,7 @@ Partial Public Class HeaderPanel
         _pageSizeDropDownList.Items.Add("100")
 
         _refreshButton = New Button
+        _refreshButton.ID = "RefreshButton"
         _refreshButton.CausesValidation = False
         AddHandler _refreshButton.DataBinding, AddressOf refreshButton_databinding
         AddHandler _refreshButton.Click, AddressOf refreshButton_click
@@ -66,6 +67,7 @@ Partial Public Class HeaderPanel
         _errorMessagePanel.Visible = False
         AddHandler _errorMessagePanel.DataBinding, AddressOf errorMessagePanel_databinding
         _errorMessageLabel = New Label
+        _errorMessageLabel.ID = "ErrorMessageLabel"
     End Sub
 
 End Class

@@ -507,8 +507,8 @@ Namespace UI.WebControls
 
         ''' <summary>
         ''' Padding goes into the inline style collection and the list panel style is then applied
-        ''' on top. The grid settings below are fixed on every container bind, so the page size
-        ''' returns to 20 here until Load syncs it again.
+        ''' on top. The grid settings below are set again on every container bind, the page size
+        ''' from the header's page size list.
         ''' </summary>
         Private Sub GridContainer_DataBinding(ByVal sender As Object, ByVal e As EventArgs) Handles Me.DataBinding
             Dim pnl As Panel = DirectCast(sender, Panel)
@@ -523,7 +523,7 @@ Namespace UI.WebControls
                     .AllowPaging = True
                     .GridLines = GridLines.None
                     .ForeColor = _membershipManager.UserListPanelStyle.ForeColor
-                    .PageSize = 20
+                    .PageSize = _membershipManager.PageSize
                 End With
                 grd = Nothing
             End If
