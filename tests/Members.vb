@@ -34,6 +34,11 @@ Public Class Members
         Return Membership.ValidateUser(userName, password).ToString
     End Function
 
+    Public Shared Function QuestionAndAnswer(ByVal userName As String) As String
+        Dim user As MembershipUser = Membership.GetUser(userName)
+        Return user.PasswordQuestion & "|" & EldaFen.Web.Security.SqlMembershipProvider.GetPasswordAnswer(CType(user.ProviderUserKey, Guid))
+    End Function
+
     Public Shared Function Exists(ByVal userName As String) As String
         Return (Membership.GetUser(userName) IsNot Nothing).ToString
     End Function

@@ -102,6 +102,7 @@ Public Class Browser
         Dim request As HttpWebRequest = CType(WebRequest.Create(_url), HttpWebRequest)
         request.Method = method
         request.CookieContainer = _cookies
+        request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/120.0 Safari/537.36"
         request.Timeout = 120000
         Return request
     End Function
@@ -168,6 +169,15 @@ Public Class Browser
         Dim name As String = FieldName(id)
         _fields.RemoveAll(Function(f) f.Key = name)
         If value IsNot Nothing Then _fields.Add(New KeyValuePair(Of String, String)(name, value))
+    End Sub
+
+    ''' <summary>
+    ''' Ticks the check box labelled label.
+    ''' </summary>
+    Public Sub Check(ByVal label As String)
+        Dim m As Match = Regex.Match(Html, "<input[^>]*id=""([^""]*)""[^>]*name=""([^""]*)""[^>]*>\s*<label for=""\1"">" & Regex.Escape(label) & "</label>")
+        If Not m.Success Then Throw New Xunit.Sdk.XunitException("No check box " & label)
+        _fields.Add(New KeyValuePair(Of String, String)(Decode(m.Groups(2).Value), If(Attribute(m.Value, "value"), "on")))
     End Sub
 
     ''' <summary>
