@@ -634,8 +634,8 @@ Public Class MembershipManager
         ' CurrentUserEx load the selected member again.
         _user = Nothing
         _userinfo = Nothing
-        ' ReBind needs the user list, which exists only when BindToUserID is False.
-        _gridContainer.DataBind()
+        ' The user list exists only when BindToUserID is False; a bound member has none to rebind.
+        If _gridContainer IsNot Nothing Then _gridContainer.DataBind()
         setView(TemplateViews.summaryView)
         DataBind()
     End Sub

@@ -1,0 +1,70 @@
+Imports System.Drawing
+Imports Xunit
+Imports EldaFen.Web.UI.WebControls
+
+''' <summary>
+''' Jobs 20 to 22: a control bound to one member, page-supplied templates and appearance kept
+''' across postbacks.
+''' </summary>
+<Collection("Site")>
+Public Class PageTests
+
+    <Fact>
+    Public Sub BindToUserIDShowsOneMemberAndRefreshesAfterAChange()
+        Dim name As String = TestSite.UniqueName("bound")
+        Dim id As String = TestSite.Call("Members", "Create", name, "True")
+        Dim page As New Browser("BindUser.aspx?id=" & id)
+        Assert.DoesNotContain("gridViewMembershipUsers", page.Html)
+        Assert.DoesNotContain("mm$SearchKey", page.Html)
+        Assert.Equal(name, page.Text("UserNameLabel"))
+
+        page.Click("ChangeEmailLinkButton")
+        page.SetField("ChangeEmailTextBox", "bound@example.org")
+        page.Click("ChangeEmailOKButton")
+        Assert.Null(page.Text("ErrorMessageLabel"))
+        Assert.Equal("bound@example.org", page.Text("EmailLabel"))
+
+        Dim unknown As New Browser("BindUser.aspx?id=" & Guid.NewGuid.ToString)
+        Assert.Contains("No User selected", unknown.Html)
+        Assert.Null(unknown.Text("UserNameLabel"))
+    End Sub
+
+    <Fact>
+    Public Sub APageTemplateReplacesTheDefaultAndIsBoundByID()
+        Dim name As String = TestSite.UniqueName("templated")
+        TestSite.Call("Members", "Create", name, "True")
+        Dim page As New Browser("Templates.aspx")
+        page.SetField("FindMode", "User Name")
+        page.SetField("SearchKey", name)
+        page.Click("RefreshButton")
+        Assert.Contains("Page summary of", page.Html)
+        Assert.Equal(name, page.Text("UserNameLabel"))
+        Assert.Null(page.Text("EmailLabel"))
+        page.Click("ChangeEmailLinkButton")
+        Assert.Contains("ChangeEmailTextBox", page.Html)
+    End Sub
+
+    <Fact>
+    Public Sub StylesTextsAndHighlightSurviveAPostback()
+        TestSite.Call("Members", "Create", TestSite.UniqueName("styled"), "True")
+        Dim page As New Browser("Manager.aspx?styled=1")
+        For i As Integer = 1 To 2
+            Assert.Contains("Styled Manager", page.Html)
+            Assert.Contains("background-color:DarkRed", page.Html)
+            Assert.Contains("background-color:Gold", page.Html)
+            page.Click("NewMemberLinkButton")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AutoFormatAppliesASchemeAndRemoveFormattingClearsIt()
+        Dim manager As New MembershipManager
+        MembershipManagerAutoFormat.setStyle(manager, "Elegant")
+        Assert.False(manager.TitleBarStyle.BackColor.IsEmpty)
+        Assert.False(manager.ViewPanelTitleStyle.BackColor.IsEmpty)
+        MembershipManagerAutoFormat.setStyle(manager, "Remove Formatting")
+        Assert.True(manager.TitleBarStyle.BackColor.IsEmpty)
+        Assert.True(manager.ViewPanelTitleStyle.BackColor.IsEmpty)
+        Assert.Equal(Color.Empty, manager.RowHighlightColor)
+    End Sub
+End Class
