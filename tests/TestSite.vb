@@ -56,11 +56,7 @@ Public Class TestSite
         For Each arg As String In args
             url &= "&arg=" & Uri.EscapeDataString(arg)
         Next
-        Dim result As String
-        Using client As New WebClient()
-            client.Encoding = Encoding.UTF8
-            result = client.DownloadString(url)
-        End Using
+        Dim result As String = Browser.Read(CType(WebRequest.Create(url), HttpWebRequest))
         If Not result.StartsWith("ok:") Then Throw New Xunit.Sdk.XunitException(result)
         Return result.Substring(3)
     End Function
@@ -108,9 +104,17 @@ Public Class Browser
     End Function
 
     Private Sub Load(ByVal request As HttpWebRequest)
+        Html = Read(request)
+        ReadFields()
+    End Sub
+
+    ''' <summary>
+    ''' The response text; a server error fails the test with the error page's text.
+    ''' </summary>
+    Public Shared Function Read(ByVal request As HttpWebRequest) As String
         Try
             Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
-                Html = reader.ReadToEnd()
+                Return reader.ReadToEnd()
             End Using
         Catch ex As WebException When ex.Response IsNot Nothing
             Using reader As New StreamReader(ex.Response.GetResponseStream())
@@ -118,8 +122,7 @@ Public Class Browser
                 Throw New Xunit.Sdk.XunitException(ex.Message & Regex.Replace(errorPage, "\s+", " "))
             End Using
         End Try
-        ReadFields()
-    End Sub
+    End Function
 
     Private Sub ReadFields()
         _fields = New List(Of KeyValuePair(Of String, String))

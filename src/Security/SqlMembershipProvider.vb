@@ -372,7 +372,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
                 sqlCmd.CommandType = CommandType.StoredProcedure
                 sqlCmd.Parameters.Add("@TotalRecords", SqlDbType.Int, 4).Direction = ParameterDirection.ReturnValue
                 sqlCmd.Parameters.Add("@ApplicationName", SqlDbType.NVarChar, 256).Value = provider.ApplicationName
-                sqlCmd.Parameters.Add("@PageIndex", SqlDbType.Int).Value = startRowIndex
+                sqlCmd.Parameters.Add("@PageIndex", SqlDbType.Int).Value = If(maximumRows > 0, startRowIndex \ maximumRows, 0)
                 sqlCmd.Parameters.Add("@PageSize", SqlDbType.Int).Value = maximumRows
                 sqlConn.Open()
                 Using sdr As SqlDataReader = sqlCmd.ExecuteReader(CommandBehavior.CloseConnection)
