@@ -618,6 +618,14 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
 
         ChangePasswordFormat(connectionString, userInfo, user, newPassword, newPasswordFormat, newPasswordQuestion, newPasswordAnswer, providerName)
     End Sub
+    ''' <summary>
+    ''' ChangePasswordFormat hands the generated password back to ChangePassword, which on Mono
+    ''' refuses one holding a comma, so a generated password holds none.
+    ''' </summary>
+    Public Overrides Function GeneratePassword() As String
+        Return MyBase.GeneratePassword().Replace(","c, "."c)
+    End Function
+
     Private Shared Sub ChangePasswordFormat(ByVal connectionString As String, ByVal userInfo As MembershipUserEx, ByVal user As MembershipUser, ByVal newPassword As String, ByVal newPasswordFormat As MembershipPasswordFormat, ByVal newPasswordQuestion As String, ByVal newPasswordAnswer As String, ByVal providerName As String)
         Dim provider As MembershipProvider = GetMembershipProvider(providerName)
 
