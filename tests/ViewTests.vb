@@ -14,8 +14,11 @@ Public Class ViewTests
         Return Find(userName)
     End Function
 
-    Private Shared Function Find(ByVal searchKey As String) As Browser
-        Dim page As New Browser("Manager.aspx")
+    ''' <summary>
+    ''' The page with the members whose user names hold searchKey listed, the first selected.
+    ''' </summary>
+    Friend Shared Function Find(ByVal searchKey As String, Optional ByVal pageName As String = "Manager.aspx") As Browser
+        Dim page As New Browser(pageName)
         page.SetField("FindMode", "User Name")
         page.SetField("SearchKey", searchKey)
         page.Click("RefreshButton")

@@ -456,11 +456,7 @@ Friend Class MembershipStore
             If user Is Nothing Then Return Done(1)
             If user.IsLockedOut Then Return Done(99)
             If Not CheckAnswer(user) Then Return Done(3)
-            user.Password = Text("@NewPassword")
-            user.PasswordFormat = Number("@PasswordFormat")
-            user.PasswordSalt = If(Text("@PasswordSalt"), String.Empty)
-            user.LastPasswordChangedDate = Time("@CurrentTimeUtc")
-            Return Done(0)
+            Return SetPassword()
         End Function
 
         Public Function UnlockUser() As ProcedureResult
@@ -561,16 +557,19 @@ Friend Class MembershipStore
         End Function
 
         ''' <summary>
+        ''' The roles named in @RoleNames; Nothing stands for one that does not exist.
+        ''' </summary>
+        Private Function NamedRoles() As List(Of RoleRow)
+            Return Names("@RoleNames").Select(Function(roleName) FindRole(roleName)).ToList()
+        End Function
+
+        ''' <summary>
         ''' 2 for an unknown role, 3 when a user already has one of the roles; unknown users get a
         ''' user row, as aspnet_Users_CreateUser gives them.
         ''' </summary>
         Public Function AddUsersToRoles() As ProcedureResult
-            Dim roles As New List(Of RoleRow)
-            For Each roleName As String In Names("@RoleNames")
-                Dim role As RoleRow = FindRole(roleName)
-                If role Is Nothing Then Return Done(2)
-                roles.Add(role)
-            Next
+            Dim roles As List(Of RoleRow) = NamedRoles()
+            If roles.Contains(Nothing) Then Return Done(2)
             Dim users As New List(Of UserRow)
             For Each userName As String In Names("@UserNames")
                 Dim user As UserRow = FindUser(userName)
@@ -581,33 +580,20 @@ Friend Class MembershipStore
                 If roles.Any(Function(r) r.Members.Contains(user.UserId)) Then Return Done(3)
                 users.Add(user)
             Next
-            For Each role As RoleRow In roles
-                For Each user As UserRow In users
-                    role.Members.Add(user.UserId)
-                Next
-            Next
+            roles.ForEach(Sub(r) r.Members.UnionWith(users.Select(Function(u) u.UserId)))
             Return Done(0)
         End Function
 
+        ''' <summary>
+        ''' 1 for an unknown user, 2 for an unknown role, 3 when a user lacks one of the roles.
+        ''' </summary>
         Public Function RemoveUsersFromRoles() As ProcedureResult
-            Dim users As New List(Of UserRow)
-            For Each userName As String In Names("@UserNames")
-                Dim user As UserRow = FindUser(userName)
-                If user Is Nothing Then Return Done(1)
-                users.Add(user)
-            Next
-            Dim roles As New List(Of RoleRow)
-            For Each roleName As String In Names("@RoleNames")
-                Dim role As RoleRow = FindRole(roleName)
-                If role Is Nothing Then Return Done(2)
-                roles.Add(role)
-            Next
+            Dim users As List(Of UserRow) = Names("@UserNames").Select(Function(userName) FindUser(userName)).ToList()
+            If users.Contains(Nothing) Then Return Done(1)
+            Dim roles As List(Of RoleRow) = NamedRoles()
+            If roles.Contains(Nothing) Then Return Done(2)
             If users.Any(Function(u) roles.Any(Function(r) Not r.Members.Contains(u.UserId))) Then Return Done(3)
-            For Each role As RoleRow In roles
-                For Each user As UserRow In users
-                    role.Members.Remove(user.UserId)
-                Next
-            Next
+            roles.ForEach(Sub(r) r.Members.ExceptWith(users.Select(Function(u) u.UserId)))
             Return Done(0)
         End Function
 
