@@ -7,9 +7,10 @@ Imports EldaFen.Web.Security
 Imports SqlMembershipProvider = EldaFen.Web.Security.SqlMembershipProvider
 
 ''' <summary>
-''' Jobs 26 to 31: the shared helpers of EldaFen.Web.Security.SqlMembershipProvider, called inside
-''' a request of the test site (TestSite.Call runs the Shared method of the same name plus
-''' "InRequest" there) with the provider configured by name against the SQL Server stand-in.
+''' Jobs 26 to 31 (29, ChangeUserName, is tested through its view in ViewTests): the shared
+''' helpers of EldaFen.Web.Security.SqlMembershipProvider, called inside a request of the test site
+''' (TestSite.Call runs the Shared method of the same name plus "InRequest" there) with the
+''' provider configured by name against the SQL Server stand-in.
 ''' </summary>
 <Collection("Site")>
 Public Class ProviderTests
@@ -112,23 +113,6 @@ Public Class ProviderTests
         Membership.Providers("HashedPasswords").CreateUser(hashed, "secret1", hashed & "@example.com", "Colour?", "blue", True, Nothing, status)
         Assert.Equal(MembershipCreateStatus.Success, status)
         Assert.Equal("Provider configured to disable Password Retrieval and require Q&A", Assert.Throws(Of Exception)(Sub() SqlMembershipProvider.ChangePassword(hashed, "other1", "HashedPasswords")).Message)
-        Return String.Empty
-    End Function
-
-    <Fact>
-    Public Sub ChangeUserNameRefusesANameInUse()
-        TestSite.Call("ProviderTests", "ChangeUserNameRefusesANameInUseInRequest")
-    End Sub
-
-    Public Shared Function ChangeUserNameRefusesANameInUseInRequest() As String
-        Dim name As String = Nothing, other As String = Nothing
-        Dim id As Guid = NewMember("oldname", name)
-        NewMember("taken", other)
-        Assert.Equal("UserName already in use", Assert.Throws(Of Exception)(Sub() SqlMembershipProvider.ChangeUserName(id, other, String.Empty)).Message)
-        Dim renamed As String = TestSite.UniqueName("newname")
-        SqlMembershipProvider.ChangeUserName(id, renamed, String.Empty)
-        Assert.Equal(id, SqlMembershipProvider.GetUserID(renamed))
-        Assert.Null(Membership.GetUser(name))
         Return String.Empty
     End Function
 
