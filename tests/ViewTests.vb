@@ -140,6 +140,7 @@ Public Class ViewTests
         page.SetField("NewAnswerTextBox", "Leeds")
         page.Click("ChangeQAOKButton")
         Assert.Null(page.Text("ErrorMessageLabel"))
+        Assert.Equal("Town?", page.Text("PasswordQuestionLabel"))
         Assert.Equal("Town?|Leeds", TestSite.Call("Members", "QuestionAndAnswer", name))
     End Sub
 

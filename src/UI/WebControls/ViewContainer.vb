@@ -527,7 +527,7 @@ Namespace UI.WebControls
 
                 End If
                 EldaFen.Web.Security.SqlMembershipProvider.ChangePassword(UserName, passwordBox.Text, m_membershipManager.ProviderName)
-                m_membershipManager.setViewSummary(Nothing, Nothing)
+                m_membershipManager.ReBind()
                 m_membershipManager.RaiseOKEvent(MembershipManager.TemplateViews.changePassword)
             Catch ex As Exception
                 m_membershipManager.SetErrorMessage(ex.Message)
@@ -552,7 +552,7 @@ Namespace UI.WebControls
                 Else
                     Throw New Exception(String.Format("Provider not configured for PasswordRetrieval. Try {0}, {1}", m_membershipManager.ChangePasswordTitle, m_membershipManager.ResetPasswordLinkText))
                 End If
-                m_membershipManager.setViewSummary(Nothing, Nothing)
+                m_membershipManager.ReBind()
                 m_membershipManager.RaiseOKEvent(MembershipManager.TemplateViews.changeQA)
             Catch ex As Exception
                 m_membershipManager.SetErrorMessage(ex.Message)
