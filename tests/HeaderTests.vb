@@ -29,6 +29,11 @@ Public Class HeaderTests
         Assert.Equal(21, ListedCount(page, tag))
         Assert.Contains(">" & tag & "-21</a>", page.Html)
         Assert.DoesNotContain(tag & "-21@example.com</a>", page.Html)
+
+        ' The list shows a name as text, not as markup.
+        TestSite.Call("Members", "Create", tag & "-1<2&3", "True")
+        page.Click("RefreshButton")
+        Assert.Contains(">" & tag & "-1&lt;2&amp;3</a>", page.Html)
     End Sub
 
     <Fact>

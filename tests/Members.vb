@@ -7,8 +7,12 @@ Imports System.Web.Security
 Public Class Members
 
     Public Shared Function Create(ByVal userName As String, ByVal approved As String) As String
+        Return CreateIn(Membership.Provider.Name, userName, approved)
+    End Function
+
+    Public Shared Function CreateIn(ByVal providerName As String, ByVal userName As String, ByVal approved As String) As String
         Dim status As MembershipCreateStatus
-        Dim user As MembershipUser = Membership.CreateUser(userName, "secret1", userName & "@example.com", "Colour?", "blue", CBool(approved), status)
+        Dim user As MembershipUser = Membership.Providers(providerName).CreateUser(userName, "secret1", userName & "@example.com", "Colour?", "blue", CBool(approved), Nothing, status)
         If status <> MembershipCreateStatus.Success Then Throw New Exception("CreateUser: " & status.ToString)
         Return user.ProviderUserKey.ToString
     End Function
@@ -40,7 +44,11 @@ Public Class Members
     End Function
 
     Public Shared Function Exists(ByVal userName As String) As String
-        Return (Membership.GetUser(userName) IsNot Nothing).ToString
+        Return ExistsIn(Membership.Provider.Name, userName)
+    End Function
+
+    Public Shared Function ExistsIn(ByVal providerName As String, ByVal userName As String) As String
+        Return (Membership.Providers(providerName).GetUser(userName, False) IsNot Nothing).ToString
     End Function
 
     Public Shared Function CreateRole(ByVal roleName As String, ByVal userName As String) As String

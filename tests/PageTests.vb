@@ -27,7 +27,20 @@ Public Class PageTests
         Dim unknown As New Browser("BindUser.aspx?id=" & Guid.NewGuid.ToString)
         Assert.Contains("No User selected", unknown.Html)
         Assert.Null(unknown.Text("UserNameLabel"))
+        TestSite.Call("PageTests", "ANewUserIDLoadsTheNewMemberInRequest")
     End Sub
+
+    ''' <summary>
+    ''' A UserID set after the member's extended information was read loads the new member's.
+    ''' </summary>
+    Public Shared Function ANewUserIDLoadsTheNewMemberInRequest() As String
+        Dim first As String = TestSite.UniqueName("firstbound"), second As String = TestSite.UniqueName("secondbound")
+        Dim manager As New MembershipManager With {.license = New TestLicense, .BindToUserID = True, .UserID = New Guid(Members.Create(first, "True"))}
+        Assert.Equal(first, manager.CurrentUserEx().UserName)
+        manager.UserID = New Guid(Members.Create(second, "True"))
+        Assert.Equal(second, manager.CurrentUserEx().UserName)
+        Return String.Empty
+    End Function
 
     <Fact>
     Public Sub APageTemplateReplacesTheDefaultAndIsBoundByID()

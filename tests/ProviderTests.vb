@@ -79,6 +79,7 @@ Public Class ProviderTests
         Assert.Null(SqlMembershipProvider.GetMembershipUserEx(id, String.Empty))
         SqlMembershipProvider.UnlockUser(id, "unlocked", False, String.Empty)
         Assert.False(Membership.GetUser(name).IsLockedOut)
+        Assert.EndsWith(Environment.NewLine & "unlocked", SqlMembershipProvider.GetComments(id, String.Empty))
         Assert.Equal("Invalid User ID provided to aspNetUser.SetApproved.", Assert.Throws(Of Exception)(Sub() SqlMembershipProvider.SetApproved(Guid.NewGuid, True, "x", False, String.Empty)).Message)
         Return String.Empty
     End Function
@@ -188,6 +189,8 @@ Public Class ProviderTests
 
         Assert.Equal("No user found for this Email", Assert.Throws(Of Exception)(Sub() SqlMembershipProvider.EmailCredentials("nobody@example.net", Nothing, Nothing, False, String.Empty)).Message)
         Assert.Equal("Password Retrieval is disabled.", Assert.Throws(Of Exception)(Sub() SqlMembershipProvider.EmailCredentials(name & "@example.com", Nothing, Nothing, False, "NoReset")).Message)
+        Members.Lock(name)
+        Assert.Equal("Unable to retrieve User Info.", Assert.Throws(Of Exception)(Sub() SqlMembershipProvider.EmailCredentials(name & "@example.com", Nothing, Nothing, False, String.Empty)).Message)
         Return String.Empty
     End Function
 End Class

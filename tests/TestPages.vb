@@ -23,7 +23,8 @@ End Class
 
 ''' <summary>
 ''' Code-behind of the test pages holding the control "mm". Query string: license=none|trial
-''' (otherwise a TestLicense), user=NAME signs that user in, id=GUID binds the control to a member,
+''' (otherwise a TestLicense), user=NAME signs that user in, provider=NAME sets the control's
+''' membership provider, id=GUID binds the control to a member,
 ''' styled=1 sets a style, a text and the row highlight on the first request. The control's events
 ''' are written to the literal "events".
 ''' </summary>
@@ -59,6 +60,7 @@ Public Class TestPage
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         If Not IsPostBack Then
+            If Request.QueryString("provider") IsNot Nothing Then Manager.ProviderName = Request.QueryString("provider")
             If Request.QueryString("id") IsNot Nothing Then Manager.UserID = New Guid(Request.QueryString("id"))
             If Request.QueryString("styled") IsNot Nothing Then
                 Manager.TitleBarStyle.BackColor = Color.DarkRed

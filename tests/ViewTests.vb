@@ -42,6 +42,8 @@ Public Class ViewTests
         Assert.Equal("*****", page.Text("PasswordLabel"))
         Assert.Equal("Not Locked Out", page.Text("LastLockoutDateLabel"))
         Assert.Contains(first & "-b / " & first & "-b@example.com", page.Html)
+        ' Styles left unset give no attribute text, not a stray "<span" inside the view's tags.
+        Assert.DoesNotMatch("<\w+ <span", page.Html)
     End Sub
 
     <Fact>
@@ -182,6 +184,14 @@ Public Class ViewTests
         Assert.Null(page.Text("ErrorMessageLabel"))
         Assert.Equal("False", TestSite.Call("Members", "Exists", name))
         Assert.DoesNotContain(">" & name & "</a>", page.Html)
+
+        ' A control set to another provider deletes the member from that provider's store.
+        Dim other As String = TestSite.UniqueName("deleteother")
+        Dim bound As New Browser("BindUser.aspx?provider=OtherStore&id=" & TestSite.Call("Members", "CreateIn", "OtherStore", other, "True"))
+        bound.Click("DeleteMemberLinkButton")
+        bound.Click("DeleteMemberOKButton")
+        Assert.Null(bound.Text("ErrorMessageLabel"))
+        Assert.Equal("False", TestSite.Call("Members", "ExistsIn", "OtherStore", other))
     End Sub
 
     <Fact>

@@ -199,6 +199,7 @@ Public Class SQLProc
                 CreateChangeUserNameProcedure(connectionstring)
             End If
         Catch ex As Exception
+            Throw New Exception(String.Format("Unable to create stored procedure {0}. Please run SQL Script to create procedure within SQL Server. {1}", ProcNames.qd_aspnet_Membership_ChangeUserName, ex.Message))
         End Try
 
     End Sub
@@ -210,6 +211,7 @@ Public Class SQLProc
                 CreateGetPasswordAnswerProcedure(connectionstring)
             End If
         Catch ex As Exception
+            Throw New Exception(String.Format("Unable to create stored procedure {0}. Please run SQL Script to create procedure within SQL Server. {1}", ProcNames.qd_aspnet_Membership_GetPasswordAnswer, ex.Message))
         End Try
     End Sub
     Friend Shared Sub EnsureFindUnapprovedUsersProcedureExists(ByVal connectionstring As String)

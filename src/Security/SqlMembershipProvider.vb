@@ -150,6 +150,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         Else
             provider.UnlockUser(user.UserName)
             If Not String.IsNullOrEmpty(comments) Then AppendComments(user, comments, timeStampComments)
+            provider.UpdateUser(user)
         End If
     End Sub
 
@@ -349,9 +350,9 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         'find out if eldafen proc has been verified and/or created.
         Dim httpContext As HttpApplicationState = Current.Application
         If httpContext("FindUnapprovedUsersProcedureVerified") Is Nothing Then
-            httpContext("FindUnapprovedUsersProcedureVerified") = True
             Try
                 SQLProc.EnsureFindUnapprovedUsersProcedureExists(ConnectionString)
+                httpContext("FindUnapprovedUsersProcedureVerified") = True
             Catch ex As Exception
             End Try
         End If
@@ -417,6 +418,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         Dim provider As MembershipProvider = GetMembershipProvider(providerName)
         Dim userID As Guid = GetUserID(username, providerName)
         Dim userInfo As MembershipUserEx = GetMembershipUserEx(userID, providerName)
+        If userInfo Is Nothing Then Throw New Exception("Unable to retrieve User Info.")
         Dim machineKey As Boolean = HaveMachineKey()
 
         If Not machineKey And userInfo.PasswordFormat = MembershipPasswordFormat.Encrypted Then
@@ -550,9 +552,9 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         'find out if eldafen proc has been verified and/or created.
         Dim httpContext As HttpApplicationState = Current.Application
         If httpContext("ChangeUserNameProcedureVerified") Is Nothing Then
-            httpContext("ChangeUserNameProcedureVerified") = True
             Try
                 SQLProc.EnsureChangeUserNameProcedureExists(ConnectionString)
+                httpContext("ChangeUserNameProcedureVerified") = True
             Catch ex As Exception
             End Try
         End If
@@ -663,9 +665,10 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
                                         CInt(newPasswordFormat), _
                                         Nothing)
         Catch ex As Exception
+            Throw New Exception("Error accessing ResetPassword Stored Procedure")
         End Try
         Dim resetPwd As String = provider.ResetPassword(userInfo.UserName, Nothing)
-        provider.ChangePassword(userInfo.UserName, resetPwd, newPassword)
+        If Not provider.ChangePassword(userInfo.UserName, resetPwd, newPassword) Then Throw New Exception("Unable to change password")
         provider.ChangePasswordQuestionAndAnswer(userInfo.UserName, newPassword, newPasswordQuestion, newPasswordAnswer)
     End Sub
 #End Region
@@ -681,9 +684,9 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         'find out if eldafen proc has been verified and/or created.
         Dim httpContext As HttpApplicationState = Current.Application
         If httpContext("GetPasswordAnswerProcedureVerified") Is Nothing Then
-            httpContext("GetPasswordAnswerProcedureVerified") = True
             Try
                 SQLProc.EnsureGetPasswordAnswerProcedureExists(connectionString)
+                httpContext("GetPasswordAnswerProcedureVerified") = True
             Catch ex As Exception
             End Try
         End If

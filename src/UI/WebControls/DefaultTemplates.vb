@@ -101,7 +101,7 @@ Namespace UI.WebControls
         ' A LinkButton inside a template cell has the GridViewRow as naming container, and the row
         ' has the GridView, so both casts hold.
         Dim row As GridViewRow = CType(l.NamingContainer, GridViewRow)
-        l.Text = CStr(DataBinder.Eval(row.DataItem, fieldName))
+        l.Text = HttpUtility.HtmlEncode(CStr(DataBinder.Eval(row.DataItem, fieldName)))
         ' Copying the grid's ForeColor makes the links match the grid's text colour rather than
         ' the default link colour.
         l.ForeColor = (CType(row.NamingContainer, GridView)).ForeColor

@@ -40,15 +40,16 @@ Namespace UI.WebControls
         End Sub
 
         ''' <summary>
-        ''' setStyle changes the control it is given before that control is handed to the base
-        ''' implementation.
+        ''' setStyle changes the preview copy that the base implementation makes, so the control on
+        ''' the design surface keeps its styles until the scheme is applied.
         ''' </summary>
         Public Overrides Function GetPreviewControl(ByVal runtimeControl As System.Web.UI.Control) As System.Web.UI.Control
-            If TypeOf runtimeControl Is MembershipManager Then
-                Dim control As MembershipManager = CType(runtimeControl, MembershipManager)
+            Dim previewControl As System.Web.UI.Control = MyBase.GetPreviewControl(runtimeControl)
+            If TypeOf previewControl Is MembershipManager Then
+                Dim control As MembershipManager = CType(previewControl, MembershipManager)
                 setStyle(control, Me.Name)
             End If
-            Return MyBase.GetPreviewControl(runtimeControl)
+            Return previewControl
         End Function
 
         Public Shared Sub setStyle(ByVal control As MembershipManager, ByVal format As String)

@@ -928,7 +928,7 @@ Public Class MembershipManager
     Private _userinfo As MembershipUserEx
 
     Public Function CurrentUserEx() As MembershipUserEx
-        ' Cached in the same way as CurrentUser. ReBind clears _userinfo.
+        ' Cached in the same way as CurrentUser. ReBind and a new UserID clear _userinfo.
         If _userinfo Is Nothing Then
             If Me.DesignMode Then
 
@@ -2501,9 +2501,10 @@ Bindable(True)> _
 
         End Get
         Set(ByVal Value As Guid)
-            ' The cached member belongs to the old ID, so it is dropped, and the next CurrentUser
-            ' call loads the new one.
+            ' The cached member and extended information belong to the old ID, so they are
+            ' dropped, and the next CurrentUser and CurrentUserEx calls load the new ones.
             _user = Nothing
+            _userinfo = Nothing
             Me.ViewState("UserID") = Value
         End Set
     End Property

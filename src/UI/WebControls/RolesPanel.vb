@@ -229,15 +229,15 @@ Public Class RolesPanel
             ' Does nothing until the list box has been created.
             If IsNothing(_listBox) Then Exit Sub
             _listBox.Items.Clear()
-            ' The list is rebuilt from the provider on every bind. If this fails, the exception is
-            ' swallowed, the list stays cleared, and the error strip is left unchanged.
+            ' The list is rebuilt from the provider on every bind. If this fails, the list stays
+            ' cleared and the error strip shows why.
             Dim roleName() As String = Roles.Provider.GetAllRoles
             For i As Integer = 0 To roleName.GetUpperBound(0)
                 _listBox.Items.Add(roleName(i))
             Next
             SetErrorMessage(String.Empty)
         Catch e2 As Exception
-
+            SetErrorMessage(e2.Message)
         End Try
     End Sub
 

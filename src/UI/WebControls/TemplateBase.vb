@@ -278,7 +278,8 @@ Namespace UI.WebControls
 		''' <summary>
 		''' Renders the opening tag of a throwaway Label that carries the style, then removes
 		''' "&lt;span " and every "&gt;" so that only the attribute text is left. For example, a red
-		''' fore color gives style="color:Red;".
+		''' fore color gives style="color:Red;", and a style with nothing set, whose tag is a bare
+		''' "&lt;span&gt;", gives an empty string.
 		''' </summary>
 		Protected Shared Function getStyleString(ByVal stl As System.Web.UI.WebControls.Style) As String
 			Dim stemp As New Label
@@ -290,6 +291,7 @@ Namespace UI.WebControls
 			w.Close()
 			sw.Close()
 			sb.Replace("<span ", "")
+			sb.Replace("<span", "")
 			sb.Replace(">", "")
 			Return sb.ToString
 		End Function

@@ -373,7 +373,7 @@ Namespace UI.WebControls
                 If Not UserEx Is Nothing AndAlso UserEx.PasswordFormat = MembershipPasswordFormat.Hashed Then
                 ElseIf Not UserEx Is Nothing AndAlso UserEx.PasswordFormat = MembershipPasswordFormat.Clear Then
                     passwordText = UserEx.Password
-                ElseIf Not User Is Nothing AndAlso Membership.Provider.EnablePasswordRetrieval Then
+                ElseIf Not User Is Nothing AndAlso Membership.Providers(User.ProviderName).EnablePasswordRetrieval Then
                     passwordText = User.GetPassword
                 End If
             Catch ex As Exception
@@ -518,10 +518,10 @@ Namespace UI.WebControls
             Try
                 Dim passwordBox As TextBox = CType(MyBase.FindControl("ChangePasswordTextBox"), TextBox)
                 If passwordBox Is Nothing Then Throw New Exception("Template requires ChangePasswordTextBox")
-                If Not Membership.Provider.EnablePasswordRetrieval Then
+                If Not Membership.Providers(User.ProviderName).EnablePasswordRetrieval Then
                     Throw New Exception(String.Format("Provider not configured for PasswordRetrieval. Please try {0}.", m_membershipManager.ResetPasswordLinkText))
                 Else
-                    If Membership.Provider.RequiresQuestionAndAnswer AndAlso UserEx.PasswordFormat = MembershipPasswordFormat.Hashed Then
+                    If Membership.Providers(User.ProviderName).RequiresQuestionAndAnswer AndAlso UserEx.PasswordFormat = MembershipPasswordFormat.Hashed Then
                         Throw New Exception("Provider requires Question and Answer. Unable to change passwords.")
                     End If
 
@@ -547,7 +547,7 @@ Namespace UI.WebControls
                 If String.IsNullOrEmpty(newQuestion) Or String.IsNullOrEmpty(newAnwer) Then
                     Throw New Exception("A new Question and Answer are required")
                 End If
-                If Membership.Provider.EnablePasswordRetrieval Then
+                If Membership.Providers(User.ProviderName).EnablePasswordRetrieval Then
                     EldaFen.Web.Security.SqlMembershipProvider.ChangePasswordQuestionAndAnswer(UserName, newQuestion, newAnwer, m_membershipManager.ProviderName)
                 Else
                     Throw New Exception(String.Format("Provider not configured for PasswordRetrieval. Try {0}, {1}", m_membershipManager.ChangePasswordTitle, m_membershipManager.ResetPasswordLinkText))
@@ -621,7 +621,7 @@ Namespace UI.WebControls
                     deleteMembershipDataToo = chk.Checked
                 End If
 
-                Membership.Provider.DeleteUser(UserName, deleteMembershipDataToo)
+                Membership.Providers(User.ProviderName).DeleteUser(UserName, deleteMembershipDataToo)
                 m_membershipManager.ReBind()
                 m_membershipManager.RaiseOKEvent(MembershipManager.TemplateViews.deleteMember)
             Catch ex As Exception
