@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
-''' Job 25: the designer's About box, a WinForms dialog (the test command runs under Xvfb).
+''' The designer's About box, a WinForms dialog (the test command runs under Xvfb).
 ''' </summary>
 Public Class AboutBoxTests
 

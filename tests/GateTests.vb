@@ -2,7 +2,7 @@ Imports System.Web.Security
 Imports Xunit
 
 ''' <summary>
-''' Jobs 1 and 2: the licence gate and the role gate in front of the control.
+''' The licence gate and the role gate in front of the control.
 ''' </summary>
 <Collection("Site")>
 Public Class GateTests

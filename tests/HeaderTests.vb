@@ -2,7 +2,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' Job 3 and the user lists of jobs 4 and 5: the header's title, find controls and links.
+''' The header's title, find controls and links, and the user lists they fill.
 ''' </summary>
 <Collection("Site")>
 Public Class HeaderTests

@@ -3,7 +3,7 @@ Imports Xunit
 Imports EldaFen.Web.UI.WebControls
 
 ''' <summary>
-''' Jobs 20 to 22: a control bound to one member, page-supplied templates and appearance kept
+''' A control bound to one member, page-supplied templates and appearance kept
 ''' across postbacks.
 ''' </summary>
 <Collection("Site")>

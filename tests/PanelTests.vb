@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 18 and 19: the tools, roles and about panels, each with its way back to the members.
+''' The tools, roles and about panels, each with its way back to the members.
 ''' </summary>
 <Collection("Site")>
 Public Class PanelTests

@@ -7,10 +7,10 @@ Imports EldaFen.Web.Security
 Imports SqlMembershipProvider = EldaFen.Web.Security.SqlMembershipProvider
 
 ''' <summary>
-''' Jobs 26 to 31 (29, ChangeUserName, is tested through its view in ViewTests): the shared
-''' helpers of EldaFen.Web.Security.SqlMembershipProvider, called inside a request of the test site
-''' (TestSite.Call runs the Shared method of the same name plus "InRequest" there) with the
-''' provider configured by name against the SQL Server stand-in.
+''' The shared helpers of EldaFen.Web.Security.SqlMembershipProvider (ChangeUserName is tested
+''' through its view in ViewTests), called inside a request of the test site (TestSite.Call runs
+''' the Shared method of the same name plus "InRequest" there) with the provider configured by
+''' name against the SQL Server stand-in.
 ''' </summary>
 <Collection("Site")>
 Public Class ProviderTests

@@ -4,7 +4,7 @@ Imports EldaFen.Web.Security
 Imports EldaFen.Web.Security.MembershipSupport
 
 ''' <summary>
-''' Job 32: SQLProc creates its procedures on a database that lacks them (a fresh database of the
+''' SQLProc creates its procedures on a database that lacks them (a fresh database of the
 ''' SQL Server stand-in the test site runs).
 ''' </summary>
 <Collection("Site")>

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 6 to 17: the summary of the selected member and the edit views behind its links.
+''' The summary of the selected member and the edit views behind its links.
 ''' </summary>
 <Collection("Site")>
 Public Class ViewTests
