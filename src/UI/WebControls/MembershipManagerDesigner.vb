@@ -380,7 +380,7 @@ Public Class MembershipManagerDesigner
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.summaryView, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.summaryView.ToString, _
                         _membershipManagerControl, _
                         "SummaryTemplate", _
                         False))
@@ -388,7 +388,7 @@ Public Class MembershipManagerDesigner
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition( _
                         Me, _
-                        CType(MembershipManager.TemplateViews.changeUserName, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.changeUserName.ToString, _
                         _membershipManagerControl, _
                         "ChangeUserNameTemplate", _
                         False))
@@ -396,34 +396,34 @@ Public Class MembershipManagerDesigner
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition( _
                         Me, _
-                        CType(MembershipManager.TemplateViews.changeEmail, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.changeEmail.ToString, _
                         _membershipManagerControl, _
                         "ChangeEmailTemplate", _
                         False))
 
                 tempGroup.AddTemplateDefinition( _
-                New TemplateDefinition(Me, CType(MembershipManager.TemplateViews.changePassword, MembershipManager.TemplateViews).ToString, _
+                New TemplateDefinition(Me, MembershipManager.TemplateViews.changePassword.ToString, _
                         _membershipManagerControl, _
                         "ChangePasswordTemplate", _
                         False))
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.resetPassword, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.resetPassword.ToString, _
                         _membershipManagerControl, _
                         "ResetPasswordTemplate", _
                         False))
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.editComments, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.editComments.ToString, _
                         _membershipManagerControl, _
                         "EditCommentsTemplate", _
                         False))
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.changeQA, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.changeQA.ToString, _
                         _membershipManagerControl, _
                         "ChangeQATemplate", _
                         False))
@@ -431,14 +431,14 @@ Public Class MembershipManagerDesigner
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.deleteMember, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.deleteMember.ToString, _
                         _membershipManagerControl, _
                         "DeleteMemberTemplate", _
                         False))
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.newMember, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.newMember.ToString, _
                         _membershipManagerControl, _
                         "NewMemberTemplate", _
                         False))
@@ -446,7 +446,7 @@ Public Class MembershipManagerDesigner
 
                 tempGroup.AddTemplateDefinition( _
                 New TemplateDefinition(Me, _
-                        CType(MembershipManager.TemplateViews.editRoles, MembershipManager.TemplateViews).ToString, _
+                        MembershipManager.TemplateViews.editRoles.ToString, _
                         _membershipManagerControl, _
                         "EditRolesTemplate", _
                         False))
