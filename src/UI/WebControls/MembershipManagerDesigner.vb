@@ -268,77 +268,77 @@ Public Class MembershipManagerDesigner
                      IsResetPassword And IsEditRoles
 
         'summary elements
-        SetPropertyVisible(properties, "TitleBarStyle", IsNone)
-        SetPropertyVisible(properties, "ViewPanelStyle", IsNone)
-        SetPropertyVisible(properties, "ViewPanelTitleStyle", IsNone)
-        SetPropertyVisible(properties, "OKButtonText", IsNone)
-        SetPropertyVisible(properties, "CancelButtonText", IsNone)
-        SetPropertyVisible(properties, "PasswordPrompt", IsSummary And IsChangePassword And IsResetPassword)
-        SetPropertyVisible(properties, "PasswordAnswerPrompt", IsSummary And IsChangePassword And IsChangeQA)
-        SetPropertyVisible(properties, "RequiredFieldMessage", IsChangePassword And IsResetPassword And IsChangeQA And IsChangeEmail And IsChangeUserName)
+        SetPropertyHidden(properties, "TitleBarStyle", IsNone)
+        SetPropertyHidden(properties, "ViewPanelStyle", IsNone)
+        SetPropertyHidden(properties, "ViewPanelTitleStyle", IsNone)
+        SetPropertyHidden(properties, "OKButtonText", IsNone)
+        SetPropertyHidden(properties, "CancelButtonText", IsNone)
+        SetPropertyHidden(properties, "PasswordPrompt", IsSummary And IsChangePassword And IsResetPassword)
+        SetPropertyHidden(properties, "PasswordAnswerPrompt", IsSummary And IsChangePassword And IsChangeQA)
+        SetPropertyHidden(properties, "RequiredFieldMessage", IsChangePassword And IsResetPassword And IsChangeQA And IsChangeEmail And IsChangeUserName)
 
         'summary view
-        SetPropertyVisible(properties, "ViewPanelHeadingStyle", IsSummary)
-        SetPropertyVisible(properties, "ChangeLinkText", IsSummary)
-        SetPropertyVisible(properties, "SummaryTitle", IsSummary)
-        SetPropertyVisible(properties, "DeleteMemberLinkText", IsSummary)
-        SetPropertyVisible(properties, "UserNameHeading", IsSummary)
-        SetPropertyVisible(properties, "EmailAddressHeading", IsSummary)
-        SetPropertyVisible(properties, "StatusHeading", IsSummary)
-        SetPropertyVisible(properties, "ActivityHeading", IsSummary)
-        SetPropertyVisible(properties, "PasswordHeading", IsSummary)
-        SetPropertyVisible(properties, "MaskPasswords", IsSummary)
-        SetPropertyVisible(properties, "QAHeading", IsSummary)
-        SetPropertyVisible(properties, "PasswordQuestionPrompt", IsSummary)
-        SetPropertyVisible(properties, "CommentsHeading", IsSummary)
-        SetPropertyVisible(properties, "CreationDatePrompt", IsSummary)
-        SetPropertyVisible(properties, "LastLoginDatePrompt", IsSummary)
-        SetPropertyVisible(properties, "LastActivityDatePrompt", IsSummary)
-        SetPropertyVisible(properties, "LastPasswordChangedPrompt", IsSummary)
-        SetPropertyVisible(properties, "FailedPasswordAttemptsPrompt", IsSummary)
-        SetPropertyVisible(properties, "FailedPasswordAnswerAttemptsPrompt", IsSummary)
+        SetPropertyHidden(properties, "ViewPanelHeadingStyle", IsSummary)
+        SetPropertyHidden(properties, "ChangeLinkText", IsSummary)
+        SetPropertyHidden(properties, "SummaryTitle", IsSummary)
+        SetPropertyHidden(properties, "DeleteMemberLinkText", IsSummary)
+        SetPropertyHidden(properties, "UserNameHeading", IsSummary)
+        SetPropertyHidden(properties, "EmailAddressHeading", IsSummary)
+        SetPropertyHidden(properties, "StatusHeading", IsSummary)
+        SetPropertyHidden(properties, "ActivityHeading", IsSummary)
+        SetPropertyHidden(properties, "PasswordHeading", IsSummary)
+        SetPropertyHidden(properties, "MaskPasswords", IsSummary)
+        SetPropertyHidden(properties, "QAHeading", IsSummary)
+        SetPropertyHidden(properties, "PasswordQuestionPrompt", IsSummary)
+        SetPropertyHidden(properties, "CommentsHeading", IsSummary)
+        SetPropertyHidden(properties, "CreationDatePrompt", IsSummary)
+        SetPropertyHidden(properties, "LastLoginDatePrompt", IsSummary)
+        SetPropertyHidden(properties, "LastActivityDatePrompt", IsSummary)
+        SetPropertyHidden(properties, "LastPasswordChangedPrompt", IsSummary)
+        SetPropertyHidden(properties, "FailedPasswordAttemptsPrompt", IsSummary)
+        SetPropertyHidden(properties, "FailedPasswordAnswerAttemptsPrompt", IsSummary)
 
         'changeEmail
-        SetPropertyVisible(properties, "ChangeEmailTitle", IsChangeEmail)
-        SetPropertyVisible(properties, "ChangeEmailPrompt", IsChangeEmail)
-        SetPropertyVisible(properties, "ChangeEmailComment", IsChangeEmail)
-        SetPropertyVisible(properties, "EmailInvalidMessage", IsChangeEmail)
+        SetPropertyHidden(properties, "ChangeEmailTitle", IsChangeEmail)
+        SetPropertyHidden(properties, "ChangeEmailPrompt", IsChangeEmail)
+        SetPropertyHidden(properties, "ChangeEmailComment", IsChangeEmail)
+        SetPropertyHidden(properties, "EmailInvalidMessage", IsChangeEmail)
 
 
         'changePassword
-        SetPropertyVisible(properties, "ChangePasswordTitle", IsChangePassword)
-        SetPropertyVisible(properties, "NewPasswordPrompt", IsChangePassword)
-        SetPropertyVisible(properties, "ConfirmPasswordPrompt", IsChangePassword)
+        SetPropertyHidden(properties, "ChangePasswordTitle", IsChangePassword)
+        SetPropertyHidden(properties, "NewPasswordPrompt", IsChangePassword)
+        SetPropertyHidden(properties, "ConfirmPasswordPrompt", IsChangePassword)
 
         'changeQA
-        SetPropertyVisible(properties, "ChangeQATitle", IsChangeQA)
-        SetPropertyVisible(properties, "NewQuestionPrompt", IsChangeQA)
-        SetPropertyVisible(properties, "NewAnswerPrompt", IsChangeQA)
+        SetPropertyHidden(properties, "ChangeQATitle", IsChangeQA)
+        SetPropertyHidden(properties, "NewQuestionPrompt", IsChangeQA)
+        SetPropertyHidden(properties, "NewAnswerPrompt", IsChangeQA)
 
         'changeUsername
-        SetPropertyVisible(properties, "ChangeUserNameTitle", IsChangeUserName)
-        SetPropertyVisible(properties, "ChangeUserNamePrompt", IsChangeUserName)
+        SetPropertyHidden(properties, "ChangeUserNameTitle", IsChangeUserName)
+        SetPropertyHidden(properties, "ChangeUserNamePrompt", IsChangeUserName)
 
         'editComments
-        SetPropertyVisible(properties, "EditCommentsTitle", IsEditComments)
-        SetPropertyVisible(properties, "EditCommentsPrompt", IsEditComments)
+        SetPropertyHidden(properties, "EditCommentsTitle", IsEditComments)
+        SetPropertyHidden(properties, "EditCommentsPrompt", IsEditComments)
 
         'resetPassword
-        SetPropertyVisible(properties, "ResetPasswordTitle", IsResetPassword)
-        SetPropertyVisible(properties, "ResetPasswordFormatPrompt", IsResetPassword)
+        SetPropertyHidden(properties, "ResetPasswordTitle", IsResetPassword)
+        SetPropertyHidden(properties, "ResetPasswordFormatPrompt", IsResetPassword)
 
         'editRoles
-        SetPropertyVisible(properties, "EditRolesTitle", IsEditRoles)
+        SetPropertyHidden(properties, "EditRolesTitle", IsEditRoles)
 
         MyBase.PostFilterProperties(properties)
     End Sub
 
     ''' <summary>
-    ''' Despite its name, passing True for disable hides the property from the grid and from editor
-    ''' lists, and False shows it. A name that is absent from the dictionary makes prop Nothing; the
-    ''' resulting exception is swallowed, so that name is skipped without effect.
+    ''' True for hidden hides the property from the grid and from editor lists, and False shows it.
+    ''' A name that is absent from the dictionary makes prop Nothing; the resulting exception is
+    ''' swallowed, so that name is skipped without effect.
     ''' </summary>
-    Private Sub SetPropertyVisible(ByVal properties As IDictionary, ByVal propName As String, ByVal disable As Boolean)
+    Private Sub SetPropertyHidden(ByVal properties As IDictionary, ByVal propName As String, ByVal hidden As Boolean)
 
         Dim prop As PropertyDescriptor
 
@@ -347,7 +347,7 @@ Public Class MembershipManagerDesigner
 
             ' The descriptor is rebuilt from the existing one, so every other attribute is kept
             ' and only Browsable and EditorBrowsable are overridden.
-            If disable = True Then
+            If hidden = True Then
                 prop = TypeDescriptor.CreateProperty(prop.ComponentType, prop, _
                        New Attribute() {New BrowsableAttribute(False), _
                        New EditorBrowsableAttribute(EditorBrowsableState.Never)})
