@@ -472,25 +472,25 @@ Public Class MembershipManagerDesigner
 
     Public Overrides ReadOnly Property AutoFormats() As System.Web.UI.Design.DesignerAutoFormatCollection
         Get
-            ' The presets are created once and listed in this order. Each name is passed to
-            ' MembershipManagerAutoFormat exactly as written.
+            ' The presets are created once and listed in this order. Each is named by its
+            ' AutoFormatStyle constant, the name setStyle matches.
             If (Me._autoFormats Is Nothing) Then
                 Me._autoFormats = New System.Web.UI.Design.DesignerAutoFormatCollection
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Remove Formatting"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Elegant"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Classic"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Simple"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Professional"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Autum"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Oceanica"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Brown Sugar"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Slate"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Sand and Sky"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Rainy Day"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Misty Lilac"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Black and Blue"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Midnight"))
-                Me._autoFormats.Add(New MembershipManagerAutoFormat("Sun Flower"))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.removeFormatting))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.elegant))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.classic))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.simple))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.professional))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.autumn))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.oceanica))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.brownSugar))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.slate))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.sandAndSky))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.rainyDay))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.mistyLilac))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.blackAndBlue))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.midnight))
+                Me._autoFormats.Add(New MembershipManagerAutoFormat(AutoFormatStyle.sunflower))
             End If
             Return Me._autoFormats
         End Get
