@@ -348,15 +348,15 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         If String.IsNullOrEmpty(ConnectionString) Then ConnectionString = getConnectionString()
 
         'find out if eldafen proc has been verified and/or created.
-        Dim httpContext As HttpApplicationState = Current.Application
-        If httpContext("FindUnapprovedUsersProcedureVerified") Is Nothing Then
+        Dim applicationState As HttpApplicationState = Current.Application
+        If applicationState("FindUnapprovedUsersProcedureVerified") Is Nothing Then
             Try
                 SQLProc.EnsureFindUnapprovedUsersProcedureExists(ConnectionString)
-                httpContext("FindUnapprovedUsersProcedureVerified") = True
+                applicationState("FindUnapprovedUsersProcedureVerified") = True
             Catch ex As Exception
             End Try
         End If
-        httpContext = Nothing
+        applicationState = Nothing
 
         'grab our provider
         Dim provider As MembershipProvider = GetMembershipProvider(String.Empty)
@@ -550,15 +550,15 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         End If
 
         'find out if eldafen proc has been verified and/or created.
-        Dim httpContext As HttpApplicationState = Current.Application
-        If httpContext("ChangeUserNameProcedureVerified") Is Nothing Then
+        Dim applicationState As HttpApplicationState = Current.Application
+        If applicationState("ChangeUserNameProcedureVerified") Is Nothing Then
             Try
                 SQLProc.EnsureChangeUserNameProcedureExists(ConnectionString)
-                httpContext("ChangeUserNameProcedureVerified") = True
+                applicationState("ChangeUserNameProcedureVerified") = True
             Catch ex As Exception
             End Try
         End If
-        httpContext = Nothing
+        applicationState = Nothing
 
         Try
             SqlHelper.ExecuteNonQuery(ConnectionString, "qd_aspnet_Membership_ChangeUserName", provider.ApplicationName, userID, newUserName)
@@ -682,15 +682,15 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
 
 
         'find out if eldafen proc has been verified and/or created.
-        Dim httpContext As HttpApplicationState = Current.Application
-        If httpContext("GetPasswordAnswerProcedureVerified") Is Nothing Then
+        Dim applicationState As HttpApplicationState = Current.Application
+        If applicationState("GetPasswordAnswerProcedureVerified") Is Nothing Then
             Try
                 SQLProc.EnsureGetPasswordAnswerProcedureExists(connectionString)
-                httpContext("GetPasswordAnswerProcedureVerified") = True
+                applicationState("GetPasswordAnswerProcedureVerified") = True
             Catch ex As Exception
             End Try
         End If
-        httpContext = Nothing
+        applicationState = Nothing
 
         Dim sPasswordAnswer As String = String.Empty
         Try
