@@ -503,26 +503,26 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
             dr = SqlHelper.ExecuteReader(connectionString, aspnet_Membership_GetPasswordWithFormat, parameters)
             If Not dr Is Nothing Then
                 If dr.HasRows Then
-                    Dim UserInfo_ As MembershipUserEx
-                    UserInfo_ = New MembershipUserEx
+                    Dim userInfo As MembershipUserEx
+                    userInfo = New MembershipUserEx
                     dr.Read()
 
-                    UserInfo_.UserName = username
-                    UserInfo_.Password = dr.GetString(0)
-                    UserInfo_.PasswordFormat = CType(dr.GetInt32(1), MembershipPasswordFormat)
-                    UserInfo_.PasswordSalt = dr.GetString(2)
-                    UserInfo_.FailedPasswordAttemptCount = dr.GetInt32(3)
-                    UserInfo_.FailedPasswordAnswerAttemptCount = dr.GetInt32(4)
-                    UserInfo_.IsApproved = dr.GetBoolean(5)
-                    UserInfo_.LastLoginDate = dr.GetDateTime(6)
-                    UserInfo_.LastActivityDate = dr.GetDateTime(7)
+                    userInfo.UserName = username
+                    userInfo.Password = dr.GetString(0)
+                    userInfo.PasswordFormat = CType(dr.GetInt32(1), MembershipPasswordFormat)
+                    userInfo.PasswordSalt = dr.GetString(2)
+                    userInfo.FailedPasswordAttemptCount = dr.GetInt32(3)
+                    userInfo.FailedPasswordAnswerAttemptCount = dr.GetInt32(4)
+                    userInfo.IsApproved = dr.GetBoolean(5)
+                    userInfo.LastLoginDate = dr.GetDateTime(6)
+                    userInfo.LastActivityDate = dr.GetDateTime(7)
 
-                    If UserInfo_.PasswordFormat = MembershipPasswordFormat.Clear Then
-                        UserInfo_.PasswordAnswer = SqlMembershipProvider.GetPasswordAnswer(connectionString, userID)
+                    If userInfo.PasswordFormat = MembershipPasswordFormat.Clear Then
+                        userInfo.PasswordAnswer = SqlMembershipProvider.GetPasswordAnswer(connectionString, userID)
                     Else
-                        UserInfo_.PasswordAnswer = String.Empty
+                        userInfo.PasswordAnswer = String.Empty
                     End If
-                    Return UserInfo_
+                    Return userInfo
                 End If
             End If
         Catch ex As Exception
