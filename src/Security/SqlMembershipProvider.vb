@@ -73,7 +73,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
     Public Shared Function GetUser(ByVal userID As Guid, ByVal providerName As String) As MembershipUser
         Dim provider As MembershipProvider = GetMembershipProvider(providerName)
 
-        Return provider.GetUser(CType(userID, Object), False)
+        Return provider.GetUser(userID, False)
     End Function
 
     Public Shared Function CurrentUserName() As String
