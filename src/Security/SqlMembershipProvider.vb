@@ -320,8 +320,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
             Return FindUnapprovedUsers(String.Empty, maximumRows, startRowIndex, totalRecords)
         End If
 
-        Dim _connectionString As String = String.Empty
-        Dim provider As MembershipProvider = GetMembershipProvider(_connectionString)
+        Dim provider As MembershipProvider = GetMembershipProvider(String.Empty)
         Dim userList As MembershipUserCollection = Nothing
         Dim pageIndex As Integer
         If maximumRows = 0 Then maximumRows = 10
