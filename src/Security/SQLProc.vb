@@ -3,8 +3,8 @@ Imports System.Text
 Namespace Security
 Public Class SQLProc
     ''' <summary>
-    ''' Each constant equals its procedure name, so the CREATE text and the existence checks always
-    ''' agree.
+    ''' Each constant equals its procedure name, so the CREATE text, the existence checks and the
+    ''' provider's calls always agree.
     ''' </summary>
     Public Class ProcNames
         Public Const qd_aspnet_Membership_ChangeUserName As String = "qd_aspnet_Membership_ChangeUserName"

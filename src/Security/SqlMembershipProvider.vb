@@ -368,7 +368,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
 
         Try
             Using sqlConn As New SqlConnection(ConnectionString)
-                Dim sqlCmd As New SqlCommand("qd_aspnet_Membership_FindUnapprovedUsers", sqlConn)
+                Dim sqlCmd As New SqlCommand(SQLProc.ProcNames.qd_aspnet_Membership_FindUnapprovedUsers, sqlConn)
                 sqlCmd.CommandType = CommandType.StoredProcedure
                 sqlCmd.Parameters.Add("@TotalRecords", SqlDbType.Int, 4).Direction = ParameterDirection.ReturnValue
                 sqlCmd.Parameters.Add("@ApplicationName", SqlDbType.NVarChar, 256).Value = provider.ApplicationName
@@ -560,7 +560,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         applicationState = Nothing
 
         Try
-            SqlHelper.ExecuteNonQuery(ConnectionString, "qd_aspnet_Membership_ChangeUserName", provider.ApplicationName, userID, newUserName)
+            SqlHelper.ExecuteNonQuery(ConnectionString, SQLProc.ProcNames.qd_aspnet_Membership_ChangeUserName, provider.ApplicationName, userID, newUserName)
         Catch ex As Exception
             Throw New Exception("Error accessing ChangeUserName Stored Procedure")
         End Try
@@ -694,7 +694,7 @@ Public Class SqlMembershipProvider : Inherits System.Web.Security.SqlMembershipP
         Dim sPasswordAnswer As String = String.Empty
         Try
             sPasswordAnswer = CStr(SqlHelper.ExecuteScalar(connectionString, _
-                                                            "qd_aspnet_Membership_GetPasswordAnswer", _
+                                                            SQLProc.ProcNames.qd_aspnet_Membership_GetPasswordAnswer, _
                                                              userID))
         Catch ex As Exception
         End Try
