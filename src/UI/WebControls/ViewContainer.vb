@@ -537,18 +537,18 @@ Namespace UI.WebControls
         Friend Sub OnChangeQA(ByVal sender As Object, ByVal e As EventArgs)
             Try
                 Dim newQuestion As String = Nothing
-                Dim newAnwer As String = Nothing
+                Dim newAnswer As String = Nothing
                 Dim question As TextBox = CType(MyBase.FindControl("NewQuestionTextBox"), TextBox)
                 Dim answer As TextBox = CType(MyBase.FindControl("NewAnswerTextBox"), TextBox)
                 If question Is Nothing Then Throw New Exception("Template requires NewQuestionTextBox")
                 If answer Is Nothing Then Throw New Exception("Template requires NewAnswerTextBox")
                 newQuestion = question.Text
-                newAnwer = answer.Text
-                If String.IsNullOrEmpty(newQuestion) Or String.IsNullOrEmpty(newAnwer) Then
+                newAnswer = answer.Text
+                If String.IsNullOrEmpty(newQuestion) Or String.IsNullOrEmpty(newAnswer) Then
                     Throw New Exception("A new Question and Answer are required")
                 End If
                 If Membership.Providers(User.ProviderName).EnablePasswordRetrieval Then
-                    EldaFen.Web.Security.SqlMembershipProvider.ChangePasswordQuestionAndAnswer(UserName, newQuestion, newAnwer, m_membershipManager.ProviderName)
+                    EldaFen.Web.Security.SqlMembershipProvider.ChangePasswordQuestionAndAnswer(UserName, newQuestion, newAnswer, m_membershipManager.ProviderName)
                 Else
                     Throw New Exception(String.Format("Provider not configured for PasswordRetrieval. Try {0}, {1}", m_membershipManager.ChangePasswordTitle, m_membershipManager.ResetPasswordLinkText))
                 End If
