@@ -134,9 +134,9 @@ Namespace UI.WebControls
                     For i As Integer = 0 To allRoles.GetUpperBound(0)
                         cbl.Items.Add(allRoles(i))
                     Next
-                    Dim usersRoles As Object() = Roles.Provider.GetRolesForUser(UserName)
+                    Dim usersRoles As String() = Roles.Provider.GetRolesForUser(UserName)
                     For j As Integer = 0 To usersRoles.GetUpperBound(0)
-                        Dim position As Integer = Array.IndexOf(CType(allRoles, Array), usersRoles(j))
+                        Dim position As Integer = Array.IndexOf(allRoles, usersRoles(j))
                         If position >= 0 Then cbl.Items(position).Selected = True
                     Next
                 End If
