@@ -12,7 +12,6 @@ Imports System.Collections.Generic
 Imports System.Web.Security
 Imports System.Drawing
 Imports EldaFen.Web.Security
-Imports EldaFen.Web.UI.WebControls.membershipMessages
 Imports System.ComponentModel.Design
 Namespace UI.WebControls
 <LicenseProvider(GetType(QDLicenseProvider)), _
